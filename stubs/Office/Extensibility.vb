@@ -1,4 +1,5 @@
-' Stand-in for Office's Extensibility library: the interface through which the host calls an add-in.
+' Stand-in for Office's Extensibility library (the interface through which the host calls an add-in) and
+' for OLE's stdole.IPictureDisp.
 Namespace Extensibility
 
     Public Enum ext_ConnectMode

@@ -12,14 +12,10 @@ Public Class RuleTests
         Assert.Contains("Send and Save", Captions(oInspector))
         OpenNew("Meeting - Appointment")
         Assert.DoesNotContain("Send and Save", Captions(oInspector))
-    End Sub
-
-    <Fact>
-    Public Sub TheCaptionSettingsReplaceTheBuiltInLists()
+        ' The settings replace the built-in lists; an empty NoteCaption makes no caption a note.
         SetSetting("", "AllowedInspectorItems", "Appointment")
         SetSetting("", "NoteCaption", "")
-        Start()
-        Dim oInspector As Inspector = OpenNew("Meeting - Appointment")
+        OpenNew("Meeting - Appointment")
         Assert.Contains("Send and Save", Captions(oInspector))
         OpenNew("Groceries - Note")
         Assert.DoesNotContain("Send and Save", Captions(oInspector))
