@@ -45,6 +45,7 @@ End Class
 Public Class OutlookItem
 
     Private ReadOnly m_Item As MailItem
+    Private ReadOnly m_sFolder As String = StoreFolder()
 
     Public Sub New(ByVal oItem As Object, ByVal oApplication As Object)
         m_Item = CType(oItem, MailItem)
@@ -60,17 +61,17 @@ Public Class OutlookItem
     End Function
 
     ''' <summary>The numbers of the documents in the store.</summary>
-    Private Shared Function DocumentNumbers() As List(Of Integer)
+    Private Function DocumentNumbers() As List(Of Integer)
         Dim oNumbers As New List(Of Integer)
         Dim iNumber As Integer
-        For Each sFile As String In Directory.GetFiles(StoreFolder(), "*.txt")
+        For Each sFile As String In Directory.GetFiles(m_sFolder, "*.txt")
             If Integer.TryParse(Path.GetFileNameWithoutExtension(sFile), iNumber) Then oNumbers.Add(iNumber)
         Next
         Return oNumbers
     End Function
 
-    Private Shared Function DocumentPath(ByVal iNumber As Integer) As String
-        Return Path.Combine(StoreFolder(), iNumber & ".txt")
+    Private Function DocumentPath(ByVal iNumber As Integer) As String
+        Return Path.Combine(m_sFolder, iNumber & ".txt")
     End Function
 
     ''' <summary>Adds the item to the store as a new document; bSent marks it as a sent message.</summary>
@@ -86,7 +87,7 @@ Public Class OutlookItem
     Public Sub AddAttachment()
         Dim oNumbers As List(Of Integer) = DocumentNumbers()
         If oNumbers.Count = 0 Then
-            Trace.WriteLine("Nothing attached: the document store " & StoreFolder() & " is empty")
+            Trace.WriteLine("Nothing attached: the document store " & m_sFolder & " is empty")
         Else
             m_Item.Attachments.Add(DocumentPath(oNumbers.Max))
         End If

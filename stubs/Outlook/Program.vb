@@ -79,8 +79,9 @@ Module Program
         For Each oBars As CommandBars In {m_Application.ActiveInspector?.CommandBars, m_Application.ActiveExplorer?.CommandBars}
             If oBars Is Nothing Then Continue For
             For Each oBar As CommandBar In oBars
-                If oBar.Controls(sCaption) IsNot Nothing Then
-                    oBar.Controls(sCaption).Execute()
+                Dim oButton As CommandBarButton = oBar.Controls(sCaption)
+                If oButton IsNot Nothing Then
+                    oButton.Execute()
                     Exit Sub
                 End If
             Next
