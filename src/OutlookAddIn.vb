@@ -206,10 +206,15 @@ Partial Public Class OutlookAddIn
 
         Try
             ' Resource names must include the "TorleVia." prefix of the embedded resources.
-            Dim oPictureStream As Stream = Me.GetType.Assembly.GetManifestResourceStream(sResourceName)
-            Dim oMaskStream As Stream = Me.GetType.Assembly.GetManifestResourceStream(sMaskResourcename)
-            oButton.Picture = DornenoOdmaAssembly.DornenoOfficeImages.BitmapToIPictureDisp(CType(Image.FromStream(oPictureStream), Bitmap))
-            oButton.Mask = DornenoOdmaAssembly.DornenoOfficeImages.BitmapToIPictureDisp(CType(Image.FromStream(oMaskStream), Bitmap))
+            Using oPictureStream As Stream = Me.GetType.Assembly.GetManifestResourceStream(sResourceName), _
+                  oMaskStream As Stream = Me.GetType.Assembly.GetManifestResourceStream(sMaskResourcename)
+                Using oPicture As Bitmap = CType(Image.FromStream(oPictureStream), Bitmap)
+                    oButton.Picture = DornenoOdmaAssembly.DornenoOfficeImages.BitmapToIPictureDisp(oPicture)
+                End Using
+                Using oMask As Bitmap = CType(Image.FromStream(oMaskStream), Bitmap)
+                    oButton.Mask = DornenoOdmaAssembly.DornenoOfficeImages.BitmapToIPictureDisp(oMask)
+                End Using
+            End Using
 
         Catch e As Exception
             System.Diagnostics.Trace.Write(e)
@@ -330,8 +335,6 @@ Partial Public Class OutlookAddIn
                         m_AttachButton.Delete(True)
                     End If
                 End If
-                ' Only this early exit honours the DisableComRelease setting. The end of the
-                ' method always releases the inspector.
                 If DisableComRelease() = False Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Inspector)
                 Inspector = Nothing
                 Exit Sub
@@ -399,7 +402,7 @@ Partial Public Class OutlookAddIn
         End If
 
         Try
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Inspector)
+            If DisableComRelease() = False Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Inspector)
             Inspector = Nothing
         Catch
         End Try

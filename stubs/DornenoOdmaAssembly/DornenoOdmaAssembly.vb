@@ -30,10 +30,10 @@ End Module
 Public Class DornenoOfficeImages
 
     Public Shared Function BitmapToIPictureDisp(ByVal oBitmap As System.Drawing.Bitmap) As stdole.IPictureDisp
-        Return New Picture With {.Bitmap = oBitmap}
+        Return New Picture With {.Bitmap = New System.Drawing.Bitmap(oBitmap)}
     End Function
 
-    ''' <summary>A picture that holds its bitmap.</summary>
+    ''' <summary>A picture that holds its own copy of the bitmap, as an OLE picture does.</summary>
     Private Class Picture
         Implements stdole.IPictureDisp
         Public Bitmap As System.Drawing.Bitmap
