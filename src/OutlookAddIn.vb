@@ -280,12 +280,9 @@ Partial Public Class OutlookAddIn
         Try
             Dim oItem As Object
             Dim oMail As DornenoOdmaAssembly.OutlookItem
-            Dim bFoundActiveWord As Boolean
 
             ' Only the first selected item is saved. Nothing happens when the selection is empty.
-            bFoundActiveWord = m_Application.ActiveExplorer.Selection.Count > 0
-
-            If bFoundActiveWord Then
+            If m_Application.ActiveExplorer.Selection.Count > 0 Then
                 WriteTrace("Button Clicked")
                 oItem = m_Application.ActiveExplorer.Selection.Item(1)
 
@@ -306,8 +303,8 @@ Partial Public Class OutlookAddIn
         Dim oStandardbar As CommandBar
         Dim bFoundDecosbar As Boolean
         ' These positions are used when FindButtons finds no reference buttons.
-        Dim Send_Id As Integer = 1
-        Dim Attach_Id As Integer = 2
+        Dim iSendIndex As Integer = 1
+        Dim iAttachIndex As Integer = 2
         Dim iVersion As Integer
         Dim bOutlookItemExists As Boolean
         Dim oItem As Object = Nothing
@@ -316,7 +313,7 @@ Partial Public Class OutlookAddIn
 
             ' When disabled, buttons left over in this inspector's Standard bar are removed.
             If IsDisabled() Then
-                FindButtons(Inspector.CommandBars("Standard"), Send_Id, Attach_Id, bFoundDecosbar)
+                FindButtons(Inspector.CommandBars("Standard"), iSendIndex, iAttachIndex, bFoundDecosbar)
                 If bFoundDecosbar Then
                     m_SendButton.Delete(True)
                     m_AttachButton.Delete(True)
@@ -328,7 +325,7 @@ Partial Public Class OutlookAddIn
                 'Check for a note
                 If IsNoteItem(Inspector.Caption) = False Then
                     'The item is not valid and not a note
-                    FindButtons(Inspector.CommandBars("Standard"), Send_Id, Attach_Id, bFoundDecosbar)
+                    FindButtons(Inspector.CommandBars("Standard"), iSendIndex, iAttachIndex, bFoundDecosbar)
                     If bFoundDecosbar = True Then
                         'Remove send and attach buttons from inspectors for incorrect item types
                         m_SendButton.Delete(True)
@@ -340,7 +337,7 @@ Partial Public Class OutlookAddIn
                 Exit Sub
             End If
 
-            FindButtons(Inspector.CommandBars("Standard"), Send_Id, Attach_Id, bFoundDecosbar)
+            FindButtons(Inspector.CommandBars("Standard"), iSendIndex, iAttachIndex, bFoundDecosbar)
 
             ' The major version is the text before the first dot, so "11.0.0.8303" gives 11. If
             ' the version has no dot, Substring(0, -1) throws and the buttons are not added.
@@ -374,12 +371,12 @@ Partial Public Class OutlookAddIn
             If bFoundDecosbar = False And bOutlookItemExists Then
                 'Add the Send and Attach buttons
                 m_SendButton = CType(oStandardbar.Controls.Add(Convert.ToInt16(MsoControlType.msoControlButton), _
-                    Type.Missing, Type.Missing, Send_Id, False), CommandBarButton)
+                    Type.Missing, Type.Missing, iSendIndex, False), CommandBarButton)
                 m_SendButton.Caption = CStr(LoadString("sendandsave"))
                 SetPicture(m_SendButton, "TorleVia.SendAndSaveIcon.bmp", "TorleVia.SendAndSaveMask.bmp")
                 m_SendButton.Tag = "Dorneno Send"
                 m_AttachButton = CType(oStandardbar.Controls.Add(Convert.ToInt16(MsoControlType.msoControlButton), _
-                    Type.Missing, Type.Missing, Attach_Id, False), CommandBarButton)
+                    Type.Missing, Type.Missing, iAttachIndex, False), CommandBarButton)
                 m_AttachButton.Caption = CStr(LoadString("attach"))
                 SetPicture(m_AttachButton, "TorleVia.AttachIcon.bmp", "TorleVia.AttachMask.bmp")
                 m_AttachButton.Tag = "Dorneno Attach"
@@ -600,7 +597,7 @@ Partial Public Class OutlookAddIn
             Dim oMailItem As Object
             Dim oSentItems As Object
             Dim dOutlookItemModified As Date
-            Dim iInboxCount As Integer
+            Dim iSentItemsCount As Integer
 
 
             oSentItems = m_Application.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail)
@@ -612,14 +609,14 @@ Partial Public Class OutlookAddIn
             'Store the last modification time before sending the message
             dOutlookItemModified = CType(oMailItem.LastModificationTime, Date)
 
-            iInboxCount = oSentItems.Items.Count
+            iSentItemsCount = oSentItems.Items.Count
 
             oMailItem.Send()
 
             ' Waits until Sent Items gains an item, polling every 250 ms for at most 120 rounds
             ' (about 30 seconds). DoEvents keeps messages pumping while it waits. If the count
             ' never changes, the search below still runs.
-            Do While iInboxCount = oSentItems.Items.Count And iCounter < 120 '30 seconds
+            Do While iSentItemsCount = oSentItems.Items.Count And iCounter < 120 '30 seconds
                 System.Windows.Forms.Application.DoEvents()
                 System.Threading.Thread.Sleep(250)
                 iCounter += 1
