@@ -186,7 +186,7 @@ Partial Public Class OutlookAddIn
             m_Button = CType(oBar.Controls.Add(Convert.ToInt16(MsoControlType.msoControlButton), _
                                 Type.Missing, Type.Missing, Type.Missing, Type.Missing), CommandBarButton)
             WriteTrace("Setting caption")
-            m_Button.Caption = CStr(LoadString("save"))
+            m_Button.Caption = LoadString("save")
             WriteTrace("Setting image")
             If bShowImage Then
                 SetPicture(m_Button, "TorleVia.ButtonIcon.bmp", "TorleVia.ButtonMask.bmp")
@@ -341,7 +341,7 @@ Partial Public Class OutlookAddIn
 
             ' The major version is the text before the first dot, so "11.0.0.8303" gives 11. If
             ' the version has no dot, Substring(0, -1) throws and the buttons are not added.
-            iVersion = CInt(Val((m_Application.Version.Substring(0, m_Application.Version.IndexOf(".")))))
+            iVersion = CInt(Val(m_Application.Version.Substring(0, m_Application.Version.IndexOf("."))))
             ' For version 11 and earlier with Word as the editor, the buttons are never added. The
             ' information message appears once; after that, the stored flag suppresses it.
             If iVersion <= 11 And Inspector.EditorType = OlEditorType.olEditorWord Then
@@ -372,12 +372,12 @@ Partial Public Class OutlookAddIn
                 'Add the Send and Attach buttons
                 m_SendButton = CType(oStandardbar.Controls.Add(Convert.ToInt16(MsoControlType.msoControlButton), _
                     Type.Missing, Type.Missing, iSendIndex, False), CommandBarButton)
-                m_SendButton.Caption = CStr(LoadString("sendandsave"))
+                m_SendButton.Caption = LoadString("sendandsave")
                 SetPicture(m_SendButton, "TorleVia.SendAndSaveIcon.bmp", "TorleVia.SendAndSaveMask.bmp")
                 m_SendButton.Tag = "Dorneno Send"
                 m_AttachButton = CType(oStandardbar.Controls.Add(Convert.ToInt16(MsoControlType.msoControlButton), _
                     Type.Missing, Type.Missing, iAttachIndex, False), CommandBarButton)
-                m_AttachButton.Caption = CStr(LoadString("attach"))
+                m_AttachButton.Caption = LoadString("attach")
                 SetPicture(m_AttachButton, "TorleVia.AttachIcon.bmp", "TorleVia.AttachMask.bmp")
                 m_AttachButton.Tag = "Dorneno Attach"
             ElseIf bFoundDecosbar And bOutlookItemExists = False Then
@@ -572,7 +572,7 @@ Partial Public Class OutlookAddIn
         '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 
         'A workaround in case the oMailItem.SentTime goes wrong!
-        Dim dLastModifiedTime As Date = CDate(Date.MinValue)
+        Dim dLastModifiedTime As Date = Date.MinValue
 
         Try
             dLastModifiedTime = CType(oMailItem.LastModificationTime, Date)
@@ -622,7 +622,7 @@ Partial Public Class OutlookAddIn
                 iCounter += 1
             Loop
 
-            Dim dSentItemsSentTime As Date = CDate(Date.MinValue)
+            Dim dSentItemsSentTime As Date = Date.MinValue
 
             Try
                 'The sent mail should be the last to be found due to the sort order
