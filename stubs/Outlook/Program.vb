@@ -10,8 +10,8 @@ Module Program
     Private m_Inbox As MAPIFolder
 
     Sub Main(ByVal args() As String)
-        Dim iVersion As Integer = Array.IndexOf(args, "--version")
-        m_Application = New Application(If(iVersion >= 0, args(iVersion + 1), "11.0.0.8303"))
+        Dim iVersionIndex As Integer = Array.IndexOf(args, "--version")
+        m_Application = New Application(If(iVersionIndex >= 0, args(iVersionIndex + 1), "11.0.0.8303"))
         If args.Contains("--word") Then m_Application.EditorType = OlEditorType.olEditorWord
         m_Inbox = m_Application.Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox)
         If Not args.Contains("--hidden") Then m_Inbox.Display()
